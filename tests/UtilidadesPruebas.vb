@@ -62,3 +62,25 @@ Public Class UtilidadesPruebas
         Assert.Equal("*Active", autocad.GetViewport().Name)
     End Sub
 End Class
+
+Public Class ArchivosPruebas
+    <Fact>
+    Public Sub EscribeLeeYEliminaPropiedades()
+        Dim archivos As New UtilidadesNET.Archivos
+        Dim ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Dim leer = Function(propiedad As String, clave As String) CType(archivos.T_Leer_propiedades(ruta, propiedad, clave), String())
+        archivos.T_Escribir_propiedades(ruta, "General", "Nombre", "Casa")
+        archivos.T_Escribir_propiedades(ruta, "Colores", "Fondo", "7")
+        archivos.T_Escribir_propiedades(ruta, "General", "Planta", "2")
+        archivos.T_Escribir_propiedades(ruta, "General", "Nombre", "Piso")
+        Assert.Equal({"Piso"}, leer("GENERAL", "nombre"))
+        Assert.Equal({"Nombre=Piso", "Planta=2"}, leer("General", ""))
+        Assert.Equal({"General", "Colores"}, leer("", ""))
+        Assert.Equal(New String() {Nothing}, leer("General", "Falta"))
+        archivos.T_Eliminar_propiedades(ruta, "General", "Nombre")
+        Assert.Equal({"Planta=2"}, leer("General", ""))
+        archivos.T_Eliminar_propiedades(ruta, "General")
+        Assert.Equal({"Colores"}, leer("", ""))
+        Assert.Equal({"[Colores]", "Fondo=7"}, IO.File.ReadAllLines(ruta & ".ini"))
+    End Sub
+End Class
