@@ -320,7 +320,7 @@ Public Class UtilidadesNET
                                     blkRef = New BlockReference(insPt, btrId)
 
                                     ' Add the block reference to the layout btr
-                                    btr.AppendEntity(blkRef)
+                                    ins = btr.AppendEntity(blkRef)
                                     ' Each new object is registered with the transaction right
                                     ' after being appended.
                                     tr.AddNewlyCreatedDBObject(blkRef, True)

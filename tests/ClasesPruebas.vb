@@ -1,0 +1,80 @@
+' The LISP functions, called as the host calls them: on one instance of Clases, with a ResultBuffer.
+Public Class ClasesPruebas
+    Private ReadOnly clases As New Clases
+    Private ReadOnly punto As New Point3d(10, 20, 0)
+
+    Private Shared Function Lisp(ParamArray valores As Object()) As ResultBuffer
+        Return New ResultBuffer(valores.Select(Function(v) New TypedValue(If(TypeOf v Is String, LispDataType.Text, If(TypeOf v Is Point3d, LispDataType.Point3d, LispDataType.VlaObject)), v)).ToArray())
+    End Function
+
+    Private Shared Function Valor(ByVal resultado As Object) As TypedValue
+        Return CType(resultado, ResultBuffer).AsArray()(0)
+    End Function
+
+    ' A folder holding the block file puerta.dwg, with two attribute definitions.
+    Private Shared Function Carpeta() As String
+        Dim ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(ruta)
+        IO.File.WriteAllLines(IO.Path.Combine(ruta, "puerta.dwg"), {"ATTDEF NUMERO 1", "ATTDEF NOMBRE puerta simple"})
+        Return ruta
+    End Function
+
+    ' The ids in the block of the layout Tool_Pollo.
+    Private Shared Function EnTool_Pollo(ByVal db As Database) As List(Of ObjectId)
+        Dim ids As New List(Of ObjectId)
+        For Each entrada As DictionaryEntry In CType(db.LayoutDictionaryId.GetObject(OpenMode.ForRead), DBDictionary)
+            If entrada.Key = "Tool_Pollo" Then
+                For Each id As ObjectId In CType(CType(CType(entrada.Value, ObjectId).GetObject(OpenMode.ForRead), Layout).BlockTableRecordId.GetObject(OpenMode.ForRead), BlockTableRecord)
+                    ids.Add(id)
+                Next
+            End If
+        Next
+        Return ids
+    End Function
+
+    Private Shared Function TieneBloque(ByVal db As Database, ByVal nombre As String) As Boolean
+        Return CType(db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable).Has(nombre)
+    End Function
+
+    <Fact>
+    Public Sub InsertDWGInsertaElBloqueConSusAtributos()
+        Dim db As Database = UtilidadesPruebas.Abrir("LAYOUT Tool_Pollo")
+        Dim bloques As String = Carpeta()
+        Dim id As ObjectId = Valor(clases.InsertDWG(Lisp(bloques, "puerta", punto))).Value
+        Assert.Equal({id}, EnTool_Pollo(db))
+        Dim referencia As BlockReference = id.GetObject(OpenMode.ForRead)
+        Assert.Equal(punto, referencia.Position)
+        Assert.Equal({"NUMERO=1", "NOMBRE=puerta simple"}, referencia.AttributeCollection.Select(Function(a) CType(a.GetObject(OpenMode.ForRead), AttributeReference)).Select(Function(a) a.Tag & "=" & a.TextString))
+        ' The second insert takes the definition already in the drawing: the file is not needed.
+        IO.File.Delete(IO.Path.Combine(bloques, "puerta.dwg"))
+        Dim otra As ObjectId = Valor(clases.InsertDWG(Lisp(bloques, "puerta", punto))).Value
+        Assert.Equal({id, otra}, EnTool_Pollo(db))
+    End Sub
+
+    <Fact>
+    Public Sub InsertDWGSinLayoutOSinFicheroNoCambiaNada()
+        Dim db As Database = UtilidadesPruebas.Abrir("LAYOUT Otro")
+        Assert.True(Valor(clases.InsertDWG(Lisp(Carpeta(), "puerta", punto))).Value.IsNull)
+        Assert.False(TieneBloque(db, "puerta"))
+        db = UtilidadesPruebas.Abrir("LAYOUT Tool_Pollo")
+        Assert.True(Valor(clases.InsertDWG(Lisp(Carpeta(), "ventana", punto))).Value.IsNull)
+        Assert.False(TieneBloque(db, "ventana"))
+        Assert.Empty(EnTool_Pollo(db))
+    End Sub
+
+    <Fact>
+    Public Sub InsertDWGSinPuntoCargaSoloLaDefinicion()
+        Dim db As Database = UtilidadesPruebas.Abrir("LAYOUT Tool_Pollo")
+        Assert.True(Valor(clases.InsertDWG(Lisp(Carpeta(), "puerta"))).Value.IsNull)
+        Assert.True(TieneBloque(db, "puerta"))
+        Assert.Empty(EnTool_Pollo(db))
+    End Sub
+
+    <Fact>
+    Public Sub GetObjectIdDaElIdComoTexto()
+        Dim db As Database = UtilidadesPruebas.Abrir()
+        Dim resultado As TypedValue = Valor(clases.GetObjectId(Lisp(db.LayerTableId.GetObject(OpenMode.ForRead))))
+        Assert.Equal(LispDataType.Text, resultado.TypeCode)
+        Assert.Equal(db.LayerTableId.ToString(), resultado.Value)
+    End Sub
+End Class
