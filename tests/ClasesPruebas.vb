@@ -11,6 +11,22 @@ Public Class ClasesPruebas
         Return CType(resultado, ResultBuffer).AsArray()(0)
     End Function
 
+    ' Runs accion and closes the message box that it shows; gives back the box's text.
+    Private Shared Function Mensaje(ByVal accion As Action) As String
+        Dim texto As String = Nothing
+        Using reloj As New Windows.Forms.Timer With {.Interval = 100}
+            AddHandler reloj.Tick, Sub()
+                                       For Each caja As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                           texto = caja.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(caja)
+                                           caja.Close()
+                                       Next
+                                   End Sub
+            reloj.Start()
+            accion()
+        End Using
+        Return texto
+    End Function
+
     ' A folder holding the block file puerta.dwg, with two attribute definitions.
     Private Shared Function Carpeta() As String
         Dim ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
@@ -76,5 +92,53 @@ Public Class ClasesPruebas
         Dim resultado As TypedValue = Valor(clases.GetObjectId(Lisp(db.LayerTableId.GetObject(OpenMode.ForRead))))
         Assert.Equal(LispDataType.Text, resultado.TypeCode)
         Assert.Equal(db.LayerTableId.ToString(), resultado.Value)
+    End Sub
+
+    <Fact>
+    Public Sub LoadAppDescifraLaAplicacion()
+        Dim apps As String = Carpeta()
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\DALVALIO\Tools", "RUTAAPP", apps)
+        Dim zip As String = IO.Path.Combine(apps, "prueba.zip")
+        IO.File.WriteAllBytes(zip, Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 251)).ToArray())
+        ' Made as the README says, with the password that LoadApp hands DecryptFile.
+        Process.Start("openssl", "enc -aes-256-cbc -pbkdf2 -pass pass:klgngnhld0 -in " & zip & " -out " & apps & "/prueba.app_tmp.zip").WaitForExit()
+        Assert.Null(clases.LoadApp(Lisp("prueba")))
+        Assert.Equal(IO.File.ReadAllBytes(zip), IO.File.ReadAllBytes(IO.Path.GetTempPath() & "prueba.app_tmp.zip"))
+    End Sub
+
+    <Fact>
+    Public Sub LoadAppSinFicheroAvisaYNoDejaTemporal()
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\DALVALIO\Tools", "RUTAAPP", Carpeta())
+        Dim temporal As String = IO.Path.GetTempPath() & "noexiste.app_tmp.zip"
+        IO.File.WriteAllText(temporal, "de antes")
+        Assert.StartsWith("No se encuentra el fichero ", Mensaje(Sub() clases.LoadApp(Lisp("noexiste"))))
+        Assert.False(IO.File.Exists(temporal))
+    End Sub
+
+    <Fact>
+    Public Sub ShowDialogoEsperaAlProgramaSalvoConModal()
+        Dim marca As String = IO.Path.Combine(Carpeta(), "marca")
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\TORTATIA\Enterprise", "sOriginal", "de antes")
+        Assert.Equal(LispDataType.T_atom, Valor(clases.StartDialogo(Lisp("/bin/sh", "-c ""sleep 1; touch " & marca & """"))).TypeCode)
+        Assert.True(IO.File.Exists(marca))
+        Assert.Equal("", Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\TORTATIA\Enterprise", "sOriginal", Nothing))
+        IO.File.Delete(marca)
+        Assert.Equal(LispDataType.T_atom, Valor(clases.StartDialogo(Lisp("/bin/sh", "-c ""sleep 2; touch " & marca & """ -modal"))).TypeCode)
+        Assert.False(IO.File.Exists(marca))
+    End Sub
+
+    <Fact>
+    Public Sub ShowDialogoSinProgramaAvisa()
+        Dim resultado As Object = Nothing
+        Assert.Equal("No se encuentra el programa /no/existe. Compruebe la instalación.", Mensaje(Sub() resultado = clases.StartDialogo(Lisp("/no/existe", ""))))
+        Assert.Equal(LispDataType.Nil, Valor(resultado).TypeCode)
+    End Sub
+
+    <Fact>
+    Public Sub BorrarClaveRegistroBorraElArbol()
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\PruebaToolLoadApp\Hija").Close()
+        Assert.Equal(LispDataType.T_atom, Valor(clases.BorrarClaveRegistro(Lisp("Software\PruebaToolLoadApp"))).TypeCode)
+        Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\PruebaToolLoadApp"))
+        Assert.Equal(LispDataType.Nil, Valor(clases.BorrarClaveRegistro(Lisp("Software\PruebaToolLoadApp"))).TypeCode)
     End Sub
 End Class
