@@ -268,11 +268,10 @@ Namespace Teigha.DatabaseServices
 
     Public Class BlockReference
         Inherits DBObject
-        Public ReadOnly Position As Teigha.Geometry.Point3d, BlockTableRecord As ObjectId
+        Public ReadOnly Position As Teigha.Geometry.Point3d
         Public ReadOnly AttributeCollection As New AttributeCollection With {.Owner = Me}
         Public Sub New(ByVal position As Teigha.Geometry.Point3d, ByVal blockTableRecord As ObjectId)
             Me.Position = position
-            Me.BlockTableRecord = blockTableRecord
         End Sub
         ' The block's own axes, moved to the insertion point.
         Public ReadOnly Property BlockTransform As Teigha.Geometry.Matrix3d
@@ -371,9 +370,8 @@ Namespace Teigha.Geometry
     End Structure
 
     Public Class Plane
-        Public ReadOnly Origin As Point3d, Xaxis, Yaxis As Vector3d
+        Public ReadOnly Xaxis, Yaxis As Vector3d
         Public Sub New(ByVal origin As Point3d, ByVal xAxis As Vector3d, ByVal yAxis As Vector3d)
-            Me.Origin = origin
             Me.Xaxis = xAxis
             Me.Yaxis = yAxis
         End Sub
