@@ -26,10 +26,10 @@ Public Class Clases
                 If (FILE_NAME.Contains("+ ") = True) Then
                     Dim aryArguments As Object = FILE_NAME.Split("+"c)
                     FILE_NAME = aryArguments(0)
-                    Select Case aryArguments(1)
-                        Case "- "
+                    Select Case Trim(aryArguments(1))
+                        Case "-c"
                             withcontext = True
-                        Case "- "
+                        Case "-r"
                             runcommand = True
                     End Select
                 End If
@@ -60,7 +60,7 @@ Public Class Clases
 
                             Dim descArchivoTMP As String = ficheroTMP.Replace("\", "/").Replace("""", "\""")
                             Dim nombreLisp As String = FILE_NAME.Replace("\", "\\").Replace("""", "\""")
-                            Dim msg As String = "(vl-catch-all-apply '(lambda ()   " + vbCrLf + "    (command " + """" + descArchivoTMP + """" + " " & IIf(withcontext, "-toolloaddoc """ & nombreLisp & """", "") & " C" & """" & nombreLisp & """" & " )" & vbCrLf
+                            Dim msg As String = "(vl-catch-all-apply '(lambda ()   " + vbCrLf + "    (command " + """" + descArchivoTMP + """" + " " & IIf(withcontext, "-toolloaddoc """ & nombreLisp & """", "") & " C" & """" & nombreLisp & """" & " )" & vbCrLf & ") nil)"
 
                             ObtenerSoloInfo(msg)
                         Else

@@ -27,6 +27,16 @@ Public Class ClasesPruebas
         Return texto
     End Function
 
+    ' Runs the host with the plug-in, hands it a LISP call and gives back what it prints.
+    Private Shared Function Anfitrion(ByVal llamada As String) As String
+        Dim inicio As New ProcessStartInfo("mono", "Bricscad.exe Tool_LoadApp.dll") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
+        Using proceso As Process = Process.Start(inicio)
+            proceso.StandardInput.Write(llamada & vbLf)
+            proceso.StandardInput.Close()
+            Return proceso.StandardOutput.ReadToEnd()
+        End Using
+    End Function
+
     ' A folder holding the block file puerta.dwg, with two attribute definitions.
     Private Shared Function Carpeta() As String
         Dim ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
@@ -103,7 +113,12 @@ Public Class ClasesPruebas
         ' Made as the README says, with the password that LoadApp hands DecryptFile.
         Process.Start("openssl", "enc -aes-256-cbc -pbkdf2 -pass pass:klgngnhld0 -in " & zip & " -out " & apps & "/prueba.app_tmp.zip").WaitForExit()
         Assert.Null(clases.LoadApp(Lisp("prueba")))
-        Assert.Equal(IO.File.ReadAllBytes(zip), IO.File.ReadAllBytes(IO.Path.GetTempPath() & "prueba.app_tmp.zip"))
+        Dim temporal As String = IO.Path.GetTempPath() & "prueba.app_tmp.zip"
+        Assert.Equal(IO.File.ReadAllBytes(zip), IO.File.ReadAllBytes(temporal))
+        ' "+ -c" loads it with the document's context, as one whole expression; "+ -r" loads nothing.
+        Assert.Contains("(vl-catch-all-apply '(lambda ()   " & vbCrLf & "    (command """ & temporal & """ -toolloaddoc ""prueba"" C""prueba"" )" & vbCrLf & ") nil)" & vbLf & "nil", Anfitrion("(arxLoadApp ""prueba+ -c"")"))
+        clases.LoadApp(Lisp("prueba+ -r"))
+        Assert.False(IO.File.Exists(temporal))
     End Sub
 
     <Fact>
