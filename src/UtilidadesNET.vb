@@ -63,8 +63,8 @@ Public Class UtilidadesNET
 
             Dim ac As String,
             r As Integer
-            ' ".ini" is always appended, so "datos.ini" becomes "datos.ini.ini".
-            ac = Archivo + ".ini" ' asigna el nombre del archivo
+            ' ".ini" is appended unless the name already ends in it.
+            ac = IIf(UCase(Right(Archivo, 4)) = ".INI", Archivo, Archivo + ".ini") ' asigna el nombre del archivo
 
             ' Si es nula la clave, no se escribe nada
             If clave = "" Then
@@ -103,7 +103,7 @@ Public Class UtilidadesNET
             End If
 
             ' asigna el nombre del archivo
-            If UCase(Mid(Archivo, Len(Archivo) - 4, 5)) <> ".INI" Then
+            If UCase(Right(Archivo, 4)) <> ".INI" Then
                 ac = Archivo + ".ini"
             Else
                 ac = Archivo
@@ -158,7 +158,7 @@ Public Class UtilidadesNET
             ' en caso de utilizar valor nulo en el parametro clave
             Dim ac As String,
             r As Integer
-            ac = Archivo + ".ini" ' asigna el nombre del archivo
+            ac = IIf(UCase(Right(Archivo, 4)) = ".INI", Archivo, Archivo + ".ini") ' asigna el nombre del archivo
 
             If clave <> "" Then  ' si no es nula
                 ' Passing Nothing as the value deletes only this key.
