@@ -178,8 +178,8 @@ Public Class UtilidadesNET
             Try
                 Dim parametrosDivididos As List(Of String) = Nothing
 
-                ' USERR1 is converted to text before splitting on "+".
-                Dim parametros As String = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("USERR1")) 'Se captura el valor de los parametros ingresados como argumentos
+                ' USERS1 is converted to text before splitting on "+".
+                Dim parametros As String = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("USERS1")) 'Se captura el valor de los parametros ingresados como argumentos
 
                 ' "a+b+c" gives three items. Consecutive "+" give empty items, and text without
                 ' "+" gives a single item.

@@ -49,8 +49,8 @@ Public Class UtilidadesPruebas
     <Fact>
     Public Sub Parametros()
         Dim parametros As New UtilidadesNET.Parametros
-        Application.SetSystemVariable("USERR1", 2.5)
-        Assert.Equal({CStr(2.5)}, parametros.RetornaParametros())
+        Application.SetSystemVariable("USERS1", "a+b+c")
+        Assert.Equal({"a", "b", "c"}, parametros.RetornaParametros())
         Assert.Equal({"a", "b", "", "c"}, parametros.RetornaParametros(New ResultBuffer(New TypedValue(LispDataType.Text, "a+b++c"))))
     End Sub
 

@@ -8,7 +8,7 @@ Imports Teigha.Runtime
 Namespace Bricscad.ApplicationServices
     Public Class Application
         Public Shared ReadOnly DocumentManager As New DocumentCollection
-        Private Shared ReadOnly Variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {{"USERR1", 0.0}}
+        Private Shared ReadOnly Variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {{"USERS1", ""}}
         Public Shared Function GetSystemVariable(ByVal name As String) As Object
             Return Variables(name)
         End Function
