@@ -456,7 +456,8 @@ Public Class UtilidadesNET
             ' "*Active" names the viewport record of the current model-space view.
             Dim ptrVpTabRcd As ObjectId = vtViewports.Item("*Active")
             If (Not ptrVpTabRcd.IsNull) Then
-                elport = trviewports.GetObject(ptrVpTabRcd, OpenMode.ForRead)
+                ' A copy, since the record itself is closed when the transaction ends.
+                elport = trviewports.GetObject(ptrVpTabRcd, OpenMode.ForRead).Clone()
 
             End If
             trviewports.Commit()

@@ -97,6 +97,12 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Sub UpgradeOpen()
         End Sub
+        ' A copy that belongs to no database.
+        Public Function Clone() As Object
+            Dim copia As DBObject = MemberwiseClone()
+            copia.Db = Nothing
+            Return copia
+        End Function
         ' Makes o an object of this one's database and one of its items.
         Friend Function Append(ByVal o As DBObject) As ObjectId
             Items.Add(Db.Register(o))
