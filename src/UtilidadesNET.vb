@@ -413,10 +413,10 @@ Public Class UtilidadesNET
         End Function
         Public Function ColorToString(ByVal elcolor As Color) As String
             Dim Color As String = ""
-            ' Only ByAci colours produce "R,G,B", for example ACI 1 gives "255,0,0". Any other
+            ' ByAci and true colours produce "R,G,B", for example ACI 1 gives "255,0,0". Any other
             ' colour method returns "".
             Select Case elcolor.ColorMethod
-                Case ColorMethod.ByAci
+                Case ColorMethod.ByAci, ColorMethod.ByColor
                     Color = elcolor.ColorValue.R & "," & elcolor.ColorValue.G & "," & elcolor.ColorValue.B
                     Exit Select
 

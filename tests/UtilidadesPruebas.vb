@@ -38,11 +38,11 @@ Public Class UtilidadesPruebas
         Dim naranja As Color = autocad.TraduzcoColor("255,128,0")
         Assert.Equal(ColorMethod.ByColor, naranja.ColorMethod)
         Assert.Equal("255,128,0", autocad.TraduzcoColor(New GradientColor With {.Color = naranja}))
-        ' An ACI index comes back as its true colour, which ColorToString leaves empty.
+        ' An ACI index comes back as its true colour, which ColorToString writes as R,G,B.
         Dim rojo As Color = autocad.TraduzcoColor("1")
         Assert.Equal(ColorMethod.ByColor, rojo.ColorMethod)
         Assert.Equal(System.Drawing.Color.FromArgb(255, 0, 0), rojo.ColorValue)
-        Assert.Equal("", autocad.ColorToString(rojo))
+        Assert.Equal("255,0,0", autocad.ColorToString(rojo))
         Assert.Equal("0,0,255", autocad.ColorToString(Color.FromColorIndex(ColorMethod.ByAci, 5)))
     End Sub
 
