@@ -33,6 +33,7 @@ Public Class ClasesPruebas
         Using proceso As Process = Process.Start(inicio)
             proceso.StandardInput.Write(llamada & vbLf)
             proceso.StandardInput.Close()
+            If Not proceso.WaitForExit(60000) Then proceso.Kill()
             Return proceso.StandardOutput.ReadToEnd()
         End Using
     End Function
@@ -108,6 +109,8 @@ Public Class ClasesPruebas
     Public Sub LoadAppDescifraLaAplicacion()
         Dim apps As String = Carpeta()
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\DALVALIO\Tools", "RUTAAPP", apps)
+        ' Mono writes the key to its file later; the host, another process, reads it from there.
+        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\DALVALIO\Tools").Flush()
         Dim zip As String = IO.Path.Combine(apps, "prueba.zip")
         IO.File.WriteAllBytes(zip, Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 251)).ToArray())
         ' Made as the README says, with the password that LoadApp hands DecryptFile.
