@@ -10,10 +10,10 @@ Imports UtilidadesCAD
 
 Public Class Clases
     Private idioma As New CALDATOControles.Idiomas
-    Private sinpermisos As String = "_tmp.zip"
+    Private SufijoTmp As String = "_tmp.zip"
     Private Declare Function SetForegroundWindow Lib "USER32" (ByVal hwnd As Long) As Long
     Private Declare Function SetFocus Lib "USER32" (ByVal hwnd As IntPtr) As Object
-    Private Declare Auto Function ObtenerSoloInfo Lib "brx12.dll" Alias "ads_queueexpr" (ByVal sMacro As String) As Int32
+    Private Declare Auto Function ads_queueexpr Lib "brx12.dll" (ByVal sMacro As String) As Int32
 
     <LispFunction("arxLoadApp")>
     Function LoadApp(ByVal args As ResultBuffer) As Object
@@ -33,10 +33,8 @@ Public Class Clases
                             runcommand = True
                     End Select
                 End If
-                Dim SubfijoBak As String = "_tmp.zip"
-                Dim NombreFichero As String = FILE_NAME
-                NombreFichero = FILE_NAME & ".app"
-                Dim ficheroTMP As String = IO.Path.GetTempPath & NombreFichero & sinpermisos
+                Dim NombreFichero As String = FILE_NAME & ".app"
+                Dim ficheroTMP As String = IO.Path.GetTempPath & NombreFichero & SufijoTmp
                 Dim miFICHERO As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(ficheroTMP)
 
                 'Borramos el fichero por si ya existe
@@ -45,14 +43,14 @@ Public Class Clases
                 If Not runcommand Then
                     Dim MiRegistro = New CALDATOControles.RegWin(True)
                     Dim ruta As String = MiRegistro.Leer_Valor("HKEY_LOCAL_MACHINE\SOFTWARE\DALVALIO\Tools", "RUTAAPP", False, False)
-                    Dim ruta2 As String = ruta & "\" & NombreFichero & SubfijoBak
+                    Dim ruta2 As String = ruta & "\" & NombreFichero & SufijoTmp
 
-                    Dim miFICHEROCLAUDRE As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(ruta2)
+                    Dim miFICHEROCIFRADO As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(ruta2)
 
-                    'existe clandre lo descifro
-                    If miFICHEROCLAUDRE.Exists Then
+                    'existe el cifrado, lo descifro
+                    If miFICHEROCIFRADO.Exists Then
                         Dim Desencriptar = New CALDATOControles.Utilidades.Encriptar
-                        '.decircular el tmp en local
+                        'descifrar el tmp en local
                         Desencriptar.DecryptFile(ruta2, ficheroTMP, "klgngnhld0")
 
                         miFICHERO.Refresh()
@@ -62,7 +60,7 @@ Public Class Clases
                             Dim nombreLisp As String = FILE_NAME.Replace("\", "\\").Replace("""", "\""")
                             Dim msg As String = "(vl-catch-all-apply '(lambda ()   " + vbCrLf + "    (command " + """" + descArchivoTMP + """" + " " & IIf(withcontext, "-toolloaddoc """ & nombreLisp & """", "") & " C" & """" & nombreLisp & """" & " )" & vbCrLf & ") nil)"
 
-                            ObtenerSoloInfo(msg)
+                            ads_queueexpr(msg)
                         Else
                             MsgBox("No se ha podido descifrar la aplicación " + FILE_NAME, MsgBoxStyle.Critical, MiRegistro.NombreEmpresa)
                         End If
@@ -82,9 +80,9 @@ Public Class Clases
         Dim result As String = Nothing
         Try
             If Not args Is Nothing Then
-                Dim FILE_NAME As Object = args.AsArray(0).Value
-                If FILE_NAME IsNot Nothing Then
-                    result = FILE_NAME.ObjectId.ToString
+                Dim objeto As Object = args.AsArray(0).Value
+                If objeto IsNot Nothing Then
+                    result = objeto.ObjectId.ToString
                 End If
             End If
         Catch ex As Teigha.Runtime.Exception
@@ -105,7 +103,6 @@ Public Class Clases
         End If
         Dim doc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Dim db As Teigha.DatabaseServices.Database = doc.Database
-        Dim myserv As New AutoCAD()
         Dim objId As ObjectId = UtilidadesNET.AutoCAD.InsertBlock(db, "Tool_Pollo", dwgName, mBlockName, mInsertionPt, TieneInsertionPt)
 
         Return New Teigha.DatabaseServices.ResultBuffer(New Teigha.DatabaseServices.TypedValue(CInt(LispDataType.ObjectId), objId))
@@ -143,8 +140,8 @@ Public Class Clases
             If param2.Contains("-modal") = True Then modal = True
             Dim miFICHERO As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(ruta)
             If miFICHERO.Exists Then
-                Dim miregistrio = New CALDATOControles.RegWin(True)
-                miregistrio.Escribir_Valor("HKEY_LOCAL_MACHINE\SOFTWARE\TORTATIA\Enterprise", "sOriginal", sExtensionDoc, False, False, True)
+                Dim miregistro = New CALDATOControles.RegWin(True)
+                miregistro.Escribir_Valor("HKEY_LOCAL_MACHINE\SOFTWARE\TORTATIA\Enterprise", "sOriginal", sExtensionDoc, False, False, True)
 
                 Dim myInstance As New Process
                 'ejecutamos el programa
