@@ -43,8 +43,8 @@ Public Class UtilidadesNET
             Return ca2d.EvaluatePoint(0.5)
         End Function
         'Retorna el punto medio de una curva3d
-        Public Function Medio(ByVal ca2d As Teigha.Geometry.Curve3d)
-            Return ca2d.EvaluatePoint(0.5)
+        Public Function Medio(ByVal ca3d As Teigha.Geometry.Curve3d)
+            Return ca3d.EvaluatePoint(0.5)
         End Function
     End Class
     Public Class Archivos
@@ -186,8 +186,8 @@ Public Class UtilidadesNET
                 Dim diviso As String() = parametros.Split("+")
 
                 parametrosDivididos = New List(Of String)
-                For Each rut In diviso
-                    parametrosDivididos.Add(rut)
+                For Each parametro In diviso
+                    parametrosDivididos.Add(parametro)
 
                 Next
 
@@ -211,8 +211,8 @@ Public Class UtilidadesNET
                 Dim diviso As String() = parametros.Split("+")
 
                 parametrosDivididos = New List(Of String)
-                For Each rut In diviso
-                    parametrosDivididos.Add(rut)
+                For Each parametro In diviso
+                    parametrosDivididos.Add(parametro)
 
                 Next
 
